@@ -221,8 +221,8 @@ Public Class ProgIIEE_EMCS
             cTracing = "Dim xserial As X509IssuerSerial"
             ' X509IssuerSerial is a structure, so its fields can be set without New.
             Dim xserial As X509IssuerSerial
-            cTracing = "xserial.IssuerName = Me.Certificado509.IssuerName.ToString()"
-            xserial.IssuerName = Me.Certificado509.IssuerName.ToString()
+            cTracing = "xserial.IssuerName = Me.Certificado509.IssuerName.Name"
+            xserial.IssuerName = Me.Certificado509.IssuerName.Name
             cTracing = "xserial.SerialNumber = Me.Certificado509.SerialNumber"
             xserial.SerialNumber = Me.Certificado509.SerialNumber
             cTracing = "kdata.AddIssuerSerial(xserial.IssuerName, xserial.SerialNumber)"
@@ -463,7 +463,7 @@ Public Class ProgIIEE_EMCS
                 '***************************************************************************************
                 oFileStream = New FileStream(CertificateFile, FileMode.Open, FileAccess.Read)
                 nDimFichero = Fix(oFileStream.Length)
-                ReDim buf(nDimFichero)
+                ReDim buf(nDimFichero - 1)
                 paso = 1
                 nDimFichero = oFileStream.Read(buf, 0, nDimFichero)
                 oFileStream.Close()
@@ -471,10 +471,9 @@ Public Class ProgIIEE_EMCS
                 '***************************************************************************************
                 '* Importar Certificado en Objeto
                 '***************************************************************************************
-                Me.Certificado509 = New X509Certificate2
                 ' UserKeySet places the private key in the current user's key store rather than
                 ' the machine's.
-                Me.Certificado509.Import(buf, CertificatePassword, X509KeyStorageFlags.UserKeySet)
+                Me.Certificado509 = New X509Certificate2(buf, CertificatePassword, X509KeyStorageFlags.UserKeySet)
 
             Catch ex As Exception
                 cRetorno = "ERR!07#" & ex.Message
