@@ -31,8 +31,9 @@ Module CustomsStandIn
             Dim length As Integer = 0
             Dim expectContinue As Boolean = False
             For Each line As String In head.Skip(1)
-                Dim name As String = line.Substring(0, line.IndexOf(":"c)).Trim().ToLowerInvariant()
-                Dim value As String = line.Substring(line.IndexOf(":"c) + 1).Trim()
+                Dim colon As Integer = line.IndexOf(":"c)
+                Dim name As String = line.Substring(0, colon).Trim().ToLowerInvariant()
+                Dim value As String = line.Substring(colon + 1).Trim()
                 If name = "content-length" Then length = Integer.Parse(value)
                 If name = "expect" Then expectContinue = value.ToLowerInvariant() = "100-continue"
             Next

@@ -22,12 +22,11 @@ Public Class CertificateTests
 
     <Fact>
     Public Sub ReadCertificateData_GivesTheFieldsOfTheFile()
-        Dim expected As New X509Certificate2(CertificatePath, CertificatePassword)
         Dim emcs As Object = NewEmcs(CertificatePath, CertificatePassword)
-        Assert.Equal(expected.Issuer, emcs.EMCS_ReadCertificateData(3))
-        Assert.Equal(expected.Subject, emcs.EMCS_ReadCertificateData(4))
-        Assert.Equal(expected.SerialNumber, emcs.EMCS_ReadCertificateData(8))
-        Assert.Equal(expected.Thumbprint, emcs.EMCS_ReadCertificateData(9))
+        Assert.Equal(Certificate.Issuer, emcs.EMCS_ReadCertificateData(3))
+        Assert.Equal(Certificate.Subject, emcs.EMCS_ReadCertificateData(4))
+        Assert.Equal(Certificate.SerialNumber, emcs.EMCS_ReadCertificateData(8))
+        Assert.Equal(Certificate.Thumbprint, emcs.EMCS_ReadCertificateData(9))
     End Sub
 
     <Fact>

@@ -46,7 +46,7 @@ Public Class ConnectTests
         Assert.Equal("OK", emcs.EMCS_ConectaAEAT(signed, reply, Server.Url))
 
         Dim answer As XElement = XElement.Load(reply)
-        Assert.Equal(New X509Certificate2(CertificatePath, CertificatePassword).Subject, answer.Element("Certificado").Value)
+        Assert.Equal(Certificate.Subject, answer.Element("Certificado").Value)
         Assert.Equal("Envio", answer.Element("Documento").Value)
         Assert.Equal(New FileInfo(signed).Length.ToString(), answer.Element("Bytes").Value)
     End Sub

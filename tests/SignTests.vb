@@ -12,7 +12,7 @@ Public Class SignTests
     Private Shared Function Verify(signed As XmlDocument) As Boolean
         Dim check As New SignedXml(signed)
         check.LoadXml(CType(signed.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0), XmlElement))
-        Return check.CheckSignature(New X509Certificate2(CertificatePath, CertificatePassword), True)
+        Return check.CheckSignature(Certificate, True)
     End Function
 
     Private Shared Function Load(file As String) As XmlDocument
@@ -33,7 +33,7 @@ Public Class SignTests
         Assert.Equal("Signature", document.DocumentElement.LastChild.LocalName)
 
         Dim issuer As String = document.GetElementsByTagName("X509IssuerName", SignedXml.XmlDsigNamespaceUrl)(0).InnerText
-        Assert.Equal(New X509Certificate2(CertificatePath, CertificatePassword).IssuerName.Name, issuer)
+        Assert.Equal(Certificate.IssuerName.Name, issuer)
     End Sub
 
     <Fact>

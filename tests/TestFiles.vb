@@ -3,6 +3,8 @@ Module TestFiles
 
     Public ReadOnly CertificatePath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "client.pfx")
     Public Const CertificatePassword As String = "test1234"
+    ' The same certificate read directly, to compare the library's answers with.
+    Public ReadOnly Certificate As New X509Certificate2(CertificatePath, CertificatePassword)
 
     ' Created the way COM clients create it, by its ProgId.
     Public Function NewEmcs(certificateFile As String, password As String) As Object
