@@ -154,10 +154,12 @@ Public Class ProgIIEE_EMCS
             ' or the saved file no longer matches its signature.
             oXMLIn.PreserveWhitespace = True
             ' cXMLIn is a path or URI to read, not XML text.
-            Dim oReader As New XmlTextReader(cXMLIn)
-            ' A document containing a DOCTYPE is rejected here and reported as ERR!11.
-            oReader.DtdProcessing = DtdProcessing.Prohibit
-            oXMLIn.Load(oReader)
+            ' The reader is closed on leaving, so cXMLOut may name the same file.
+            Using oReader As New XmlTextReader(cXMLIn)
+                ' A document containing a DOCTYPE is rejected here and reported as ERR!11.
+                oReader.DtdProcessing = DtdProcessing.Prohibit
+                oXMLIn.Load(oReader)
+            End Using
         Catch ex As Exception
             cRetorno = "ERR!11#" & ex.Message
         End Try

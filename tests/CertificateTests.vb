@@ -16,6 +16,7 @@ Public Class CertificateTests
     Public Sub CargarCertificado_WrongPasswordFails_ThenTheRightOneLoads()
         Dim emcs As Object = NewEmcs(CertificatePath, "wrong")
         Assert.StartsWith("ERR!07#", emcs.EMCS_CargarCertificado())
+        Assert.StartsWith("ERR!07#", emcs.EMCS_ReadCertificateData(4))
         emcs.CertificatePassword = CertificatePassword
         Assert.Equal("OK", emcs.EMCS_CargarCertificado())
     End Sub

@@ -37,6 +37,13 @@ Public Class SignTests
     End Sub
 
     <Fact>
+    Public Sub SignXMLDSIG_OutputOverTheInputFile_SignsItInPlace()
+        Dim file As String = WriteXml(NewFolder(), Input)
+        Assert.Equal("OK", NewEmcs(CertificatePath, CertificatePassword).EMCS_SignXMLDSIG(file, file, ""))
+        Assert.True(Verify(Load(file)))
+    End Sub
+
+    <Fact>
     Public Sub SignXMLDSIG_ChangedElementText_FailsVerification()
         Dim document As XmlDocument = Load(Sign(NewFolder()))
         document.DocumentElement.FirstChild.NextSibling.InnerText = "Vino blanco"
