@@ -55,8 +55,7 @@ Public Class ConnectTests
     Public Sub ConectaAEAT_ErrorPaths()
         Dim folder As String = NewFolder()
         Dim emcs As Object = NewEmcs(CertificatePath, CertificatePassword)
-        Dim notXml As String = Path.Combine(folder, "note.txt")
-        System.IO.File.WriteAllText(notXml, "not xml")
+        Dim notXml As String = WriteXml(folder, "not xml")
         Dim reply As String = Path.Combine(folder, "reply.xml")
 
         Assert.StartsWith("ERR!09#", emcs.EMCS_ConectaAEAT(notXml, reply, Server.Url))
