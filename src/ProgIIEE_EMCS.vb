@@ -440,8 +440,6 @@ Public Class ProgIIEE_EMCS
 
         Dim cRetorno As String
 
-        Dim paso As Integer = 0
-
         cRetorno = "OK"
 
         If CertificateMode = 1 Then
@@ -466,7 +464,6 @@ Public Class ProgIIEE_EMCS
                 oFileStream = New FileStream(CertificateFile, FileMode.Open, FileAccess.Read)
                 nDimFichero = Fix(oFileStream.Length)
                 ReDim buf(nDimFichero - 1)
-                paso = 1
                 nDimFichero = oFileStream.Read(buf, 0, nDimFichero)
                 oFileStream.Close()
                 oFileStream = Nothing
