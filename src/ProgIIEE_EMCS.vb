@@ -86,10 +86,10 @@ Public Class ProgIIEE_EMCS
                     cRetorno = Me.Certificado509.NotBefore.ToString
 
                 Case 3 ' Emisor
-                    cRetorno = Me.Certificado509.Issuer.ToString
+                    cRetorno = Me.Certificado509.Issuer
 
                 Case 4 ' Sujeto
-                    cRetorno = Me.Certificado509.Subject.ToString
+                    cRetorno = Me.Certificado509.Subject
 
                 Case 5 ' Versión
                     cRetorno = Me.Certificado509.Version.ToString
@@ -99,13 +99,13 @@ Public Class ProgIIEE_EMCS
 
                 Case 7  ' Clave Publica
                     ' Format(True) produces multi-line hex text, not a single line.
-                    cRetorno = Me.Certificado509.PublicKey.EncodedKeyValue.Format(True).ToString
+                    cRetorno = Me.Certificado509.PublicKey.EncodedKeyValue.Format(True)
 
                 Case 8  ' Número de serie
-                    cRetorno = Me.Certificado509.SerialNumber.ToString
+                    cRetorno = Me.Certificado509.SerialNumber
 
                 Case 9  ' Huella digital
-                    cRetorno = Me.Certificado509.Thumbprint.ToString
+                    cRetorno = Me.Certificado509.Thumbprint
             End Select
 
 
