@@ -331,9 +331,9 @@ Public Class ProgIIEE_EMCS
         '************************************
         Try
             oFileStream = New FileStream(cInFile, FileMode.Open, FileAccess.Read)
-            ' Fix keeps the value a Long. Converting it to Integer fails for files of 2 GB or
-            ' more, and that lands in ERR!08.
-            nDimFichero = Fix(oFileStream.Length)
+            ' Converting the Long length to Integer fails for files of 2 GB or more, and that
+            ' lands in ERR!08.
+            nDimFichero = oFileStream.Length
             ' ReDim takes an upper bound, so subtracting 1 sizes the array to exactly the file
             ' length. A 100-byte file gives indices 0 to 99, and an empty file gives an empty
             ' array.
@@ -462,7 +462,7 @@ Public Class ProgIIEE_EMCS
                 '* Cargar Certificado en Buffer
                 '***************************************************************************************
                 oFileStream = New FileStream(CertificateFile, FileMode.Open, FileAccess.Read)
-                nDimFichero = Fix(oFileStream.Length)
+                nDimFichero = oFileStream.Length
                 ReDim buf(nDimFichero - 1)
                 nDimFichero = oFileStream.Read(buf, 0, nDimFichero)
                 oFileStream.Close()
